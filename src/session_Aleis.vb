@@ -87,7 +87,7 @@ Public Class session_Aleis
                         Message.StatusMessage(.name & " deleting newest file...")
                         If .isOpen = False Then .Open()
                         .Write("C" & vbCr)
-                        m_ids(m_ids.Length - 1) = -1
+                        m_ids(Array.IndexOf(m_ids, -1) - 1) = -1
                         Threading.Thread.Sleep(.writeRead_Delay)
                         System.Windows.Forms.Application.DoEvents()
 

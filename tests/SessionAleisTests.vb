@@ -117,12 +117,14 @@ Public Class SessionAleisTests
     End Sub
 
     <Fact>
-    Public Sub DeleteClearsOnlyTheNewestSession()
+    Public Sub DeleteClearsOnlyTheNewestSessionThenTheOneBefore()
         Dim session As ISession = start()
         listed(session)
         Assert.False(session.canClearSession("5"))
         Assert.True(session.canClearSession("7"))
         Assert.True(session.clearSession("7"))
+        Assert.False(session.canClearSession("7"))
+        Assert.True(session.canClearSession("5"))
         Assert.Equal(2, listed(session))
     End Sub
 
