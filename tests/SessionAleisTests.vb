@@ -30,6 +30,13 @@ Public Class SessionAleisTests
         Return count
     End Function
 
+    ''' <summary>lists the sessions, then downloads one into ds</summary>
+    Private Function download(ByVal session_id As String, ByVal ds As dsSession) As Integer
+        Dim session As ISession = start()
+        listed(session)
+        Return session.getSessionRecords(session_id, ds)
+    End Function
+
     <Fact>
     Public Sub HostLoadsThePluginByItsAttribute()
         Dim session As ISession = start()
@@ -55,10 +62,8 @@ Public Class SessionAleisTests
 
     <Fact>
     Public Sub DownloadOfALongSessionStopsAtTheNextSession()
-        Dim session As ISession = start()
-        listed(session)
         Dim ds As New dsSession
-        Assert.Equal(2, session.getSessionRecords("3", ds))
+        Assert.Equal(2, download("3", ds))
         Dim header As DataRow = ds.SessionHeader.Rows(0)
         Assert.Equal(1, ds.SessionHeader.Rows.Count)
         Assert.Equal({"Session 3", "WT", "BRD", "SEX"}, {header("SessionName"), header("Field1Name"), header("Field2Name"), header("Field4Name")})
@@ -74,10 +79,8 @@ Public Class SessionAleisTests
 
     <Fact>
     Public Sub DownloadOfAShortSessionGivesDefaultFieldsAndTagsOnly()
-        Dim session As ISession = start()
-        listed(session)
         Dim ds As New dsSession
-        Assert.Equal(2, session.getSessionRecords("5", ds))
+        Assert.Equal(2, download("5", ds))
         Dim header As DataRow = ds.SessionHeader.Rows(0)
         Assert.Equal({"Field1", "Field4"}, {header("Field1Name"), header("Field4Name")})
         Assert.Equal(False, header("Field1IsNum"))
@@ -89,10 +92,8 @@ Public Class SessionAleisTests
 
     <Fact>
     Public Sub DownloadOfASessionNotOnTheScaleReadsNothing()
-        Dim session As ISession = start()
-        listed(session)
         Dim ds As New dsSession
-        Assert.Equal(0, session.getSessionRecords("9", ds))
+        Assert.Equal(0, download("9", ds))
         Assert.Equal(0, ds.SessionHeader.Rows.Count)
         Assert.Contains("Nothing in session 9 to download.", status.ToString)
     End Sub
@@ -104,10 +105,8 @@ Public Class SessionAleisTests
     ''' </summary>
     <Fact>
     Public Sub DownloadRulesForFlagsYearsTagsAndPattern()
-        Dim session As ISession = start()
-        listed(session)
         Dim ds As New dsSession
-        Assert.Equal(2, session.getSessionRecords("7", ds))
+        Assert.Equal(2, download("7", ds))
         Dim header As DataRow = ds.SessionHeader.Rows(0)
         Assert.Equal({True, False}, {header("Field1IsNum"), header("Field2IsNum")})
         Assert.Equal(2024, ds.SessionRecord.Rows(0)("TimeStamp").Year)
