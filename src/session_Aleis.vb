@@ -372,9 +372,9 @@ next_record:
         Dim groupNum As Integer
         Dim sessMatch As Match
 
-        ' Headers of 9 chars or fewer are parsed with the 7000 pattern, which has only NAME
-        ' and ID.
-        If s.Length > 9 Then
+        ' Headers with no field definitions (no commas) are parsed with the 7000 pattern,
+        ' which has only NAME and ID.
+        If s.Contains(",") Then
             sessMatch = m_sess_regex.Match(s)
         Else
             sessMatch = m_sess_regex7000.Match(s)
@@ -568,10 +568,11 @@ next_record:
         'set the id
         If EID.Length > 0 Then
             If modtype = "9000" Then
-                ' An impossible date such as day 00 makes this constructor throw. The
-                ' exception leaves captureRecFields and ends the read loop in
-                ' getSessionRecords through its Catch.
-                dtStamp = New DateTime(Year, month, day, hour, minute, second)
+                ' An impossible date such as day 00 keeps the 1900-01-01 stamp.
+                Try
+                    dtStamp = New DateTime(Year, month, day, hour, minute, second)
+                Catch ex As ArgumentOutOfRangeException
+                End Try
             End If
             With dsSess.SessionRecord
                 .AddSessionRecordRow(sessName, EID, recId, _

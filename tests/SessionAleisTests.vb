@@ -7,10 +7,10 @@ Public Class SessionAleisTests
         "Session 3,WT,6,0,BRD,8,1,PAD,4,1,SEX,1,1", _
         "1,982 000123456789,150623101530,412.5,Angus,P1,", _
         "2,982 000123456790,150623101712,398.0,Hereford,P1,S", _
-        "Session 5", _
+        "Session 10", _
         "982 000123456791", _
         "982 000123456792", _
-        "Session 7,WT,6,0,,8,1,,4,1,,1,1", _
+        "Session 12,WT,6,0,,8,1,,4,1,,1,1", _
         "1,982 000123456793,020124083000,501.5,,,", _
         "#982 000123456799", _
         "2,982000123456794,311287235959,488.0,,,"}
@@ -51,8 +51,8 @@ Public Class SessionAleisTests
         Dim count As Integer
         Dim sessions() As struct_SessionObj = session.listSessions(count)
         Assert.Equal(3, count)
-        Assert.Equal({"3", "5", "7"}, sessions.Take(count).Select(Function(s) s.id))
-        Assert.Equal("Session 7", sessions(2).name)
+        Assert.Equal({"3", "10", "12"}, sessions.Take(count).Select(Function(s) s.id))
+        Assert.Equal("Session 12", sessions(2).name)
         Assert.Equal(3, sessions(2).num)
         Assert.True(msg.buttonDelete.Enabled)
         Assert.Equal("Delete Newest", msg.buttonDelete.Text)
@@ -80,7 +80,7 @@ Public Class SessionAleisTests
     <Fact>
     Public Sub DownloadOfAShortSessionGivesDefaultFieldsAndTagsOnly()
         Dim ds As New dsSession
-        Assert.Equal(2, download("5", ds))
+        Assert.Equal(2, download("10", ds))
         Dim header As DataRow = ds.SessionHeader.Rows(0)
         Assert.Equal({"Field1", "Field4"}, {header("Field1Name"), header("Field4Name")})
         Assert.Equal(False, header("Field1IsNum"))
@@ -106,7 +106,7 @@ Public Class SessionAleisTests
     <Fact>
     Public Sub DownloadRulesForFlagsYearsTagsAndPattern()
         Dim ds As New dsSession
-        Assert.Equal(2, download("7", ds))
+        Assert.Equal(2, download("12", ds))
         Dim header As DataRow = ds.SessionHeader.Rows(0)
         Assert.Equal({True, False}, {header("Field1IsNum"), header("Field2IsNum")})
         Assert.Equal(2024, ds.SessionRecord.Rows(0)("TimeStamp").Year)
@@ -119,11 +119,11 @@ Public Class SessionAleisTests
     Public Sub DeleteClearsOnlyTheNewestSessionThenTheOneBefore()
         Dim session As ISession = start()
         listed(session)
-        Assert.False(session.canClearSession("5"))
-        Assert.True(session.canClearSession("7"))
-        Assert.True(session.clearSession("7"))
-        Assert.False(session.canClearSession("7"))
-        Assert.True(session.canClearSession("5"))
+        Assert.False(session.canClearSession("10"))
+        Assert.True(session.canClearSession("12"))
+        Assert.True(session.clearSession("12"))
+        Assert.False(session.canClearSession("12"))
+        Assert.True(session.canClearSession("10"))
         Assert.Equal(2, listed(session))
     End Sub
 
