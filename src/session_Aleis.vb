@@ -14,7 +14,6 @@ Public Class session_Aleis
         Dim width As Integer 'the maximum width of the data field.
     End Structure
 
-    Private mfields() As data_type
     ''' <summary>
     ''' A header line holds a name, a space and an id, then four field definitions separated by
     ''' commas. Each definition is a name of up to 3 word chars (possibly empty), a width and a
@@ -40,7 +39,6 @@ Public Class session_Aleis
 
     Private m_rec_regex7000 As New Regex(PATT_RECORD7000, RegexOptions.Compiled Or RegexOptions.ExplicitCapture)
 
-    Private mnewest_session_id As Integer
     Private mobjMessage As IMessage
     ''' <summary>
     ''' connection to the device for data retrieval
@@ -63,7 +61,6 @@ Public Class session_Aleis
 
     Sub New(ByRef objMsg As IMessage)
         mobjMessage = objMsg
-        mnewest_session_id = -1
     End Sub
 
     Private m_ids(0) As Integer
@@ -119,8 +116,6 @@ Public Class session_Aleis
     ''' readstate is reported to the user in the status_message supplied by the form.
     ''' </remarks>
     Public Function getSessionRecords(ByVal session_id As String, ByRef ds As dsSession) As Integer Implements Devices.Interfaces.ISession.getSessionRecords
-        Static lastRecord As String = ""
-        Static lastSession As String = ""
         Dim buf As Byte 'holds the byte recieved from scale
         Dim rec As String 'holds the record being transferred from the scale
 
@@ -146,18 +141,15 @@ Public Class session_Aleis
                     Dim doing_next_sess As Boolean
 
                     Try
-                        Dim pat As String = "session\s{1,}" & session_id
-                        Dim iospat As New Regex(pat, RegexOptions.Compiled Or RegexOptions.IgnoreCase)
+                        Dim iospat As New Regex("session\s{1,}" & session_id, RegexOptions.Compiled Or RegexOptions.IgnoreCase)
                         ' This match is case-sensitive, unlike the session patterns.
                         Dim reg As New Regex(.driver.pattern, RegexOptions.Compiled)
                         Dim sessreg As New Regex("session", RegexOptions.IgnoreCase)
                         If .driver.isOpen = False Then .driver.Open()
-                        Dim cmd As String
-                        cmd = "SA"
                         ' This is the same listing command that listSessions sends. The
                         ' requested session is picked out of the whole answer by the header
                         ' pattern.
-                        .driver.Write(cmd & vbCr) '"session?" query
+                        .driver.Write("SA" & vbCr) '"session?" query
                         Message.StatusMessage(.driver.name & ": reading session records...")
                         ' Waits twice the driver delay before reading the answer.
                         System.Threading.Thread.Sleep(.driver.writeRead_Delay * 2)
@@ -246,8 +238,6 @@ next_record:
     ''' </remarks>
     Public Function listSessions(ByRef count As Integer) As struct_SessionObj() Implements ISession.listSessions
         Dim buf As Byte
-        Dim lineCnt As Integer = 0
-        Dim firstLine As Integer = 0
         Dim verbage As String
         Dim index As Integer
         Dim sessMatch As Match
