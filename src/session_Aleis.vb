@@ -289,9 +289,9 @@ next_record:
                                     ReDim Preserve m_ids(count)
                                     m_ids(m_ids.Length - 1) = -1
                                     index = count - 1
-                                    session_defs(index).id = groups(groupNumber).Captures(0).Value.ToString
+                                    session_defs(index).id = groups(groupNumber).Captures(0).Value
                                     m_ids(count - 1) = CInt(session_defs(index).id)
-                                    session_defs(index).name = "Session " & session_defs(index).id.ToString
+                                    session_defs(index).name = "Session " & session_defs(index).id
                                     ' num is the 1-based position in the listing.
                                     session_defs(index).num = count
 
@@ -391,29 +391,29 @@ next_record:
                 If reg_gn = "ID" Then
                     sessId = CInt(caps(caps.Count - 1).Value)
                 ElseIf reg_gn = "NAME" Then
-                    sessName = caps(caps.Count - 1).Value.ToString
+                    sessName = caps(caps.Count - 1).Value
                 ElseIf reg_gn = "F1" Then
                     'the field numbers correspond to 0,1,2... array is 1 less.
-                    fields(0).name = caps(caps.Count - 1).Value.ToString
+                    fields(0).name = caps(caps.Count - 1).Value
                 ElseIf reg_gn = "F1T" Then
                     ' A type flag of 0 marks the field numeric, and 1 marks it free text.
                     fields(0).isNum = CInt(caps(caps.Count - 1).Value) = 0
                 ElseIf reg_gn = "F1W" Then
                     fields(0).width = CInt(caps(caps.Count - 1).Value)
                 ElseIf reg_gn = "F2" Then
-                    fields(1).name = caps(caps.Count - 1).Value.ToString
+                    fields(1).name = caps(caps.Count - 1).Value
                 ElseIf reg_gn = "F2T" Then
                     fields(1).isNum = CInt(caps(caps.Count - 1).Value) = 0
                 ElseIf reg_gn = "F2W" Then
                     fields(1).width = CInt(caps(caps.Count - 1).Value)
                 ElseIf reg_gn = "F3" Then
-                    fields(2).name = caps(caps.Count - 1).Value.ToString
+                    fields(2).name = caps(caps.Count - 1).Value
                 ElseIf reg_gn = "F3T" Then
                     fields(2).isNum = CInt(caps(caps.Count - 1).Value) = 0
                 ElseIf reg_gn = "F3W" Then
                     fields(2).width = CInt(caps(caps.Count - 1).Value)
                 ElseIf reg_gn = "F4" Then
-                    fields(3).name = caps(caps.Count - 1).Value.ToString
+                    fields(3).name = caps(caps.Count - 1).Value
                 ElseIf reg_gn = "F4T" Then
                     fields(3).isNum = CInt(caps(caps.Count - 1).Value) = 0
                 ElseIf reg_gn = "F4W" Then
@@ -529,13 +529,13 @@ next_record:
                     ElseIf regrecgn = "SS" Then
                         second = CInt(caps(caps.Count - 1).Value)
                     ElseIf regrecgn = "F1" Then
-                        field1 = caps(caps.Count - 1).Value.ToString
+                        field1 = caps(caps.Count - 1).Value
                     ElseIf regrecgn = "F2" Then
-                        field2 = caps(caps.Count - 1).Value.ToString
+                        field2 = caps(caps.Count - 1).Value
                     ElseIf regrecgn = "F3" Then
-                        field3 = caps(caps.Count - 1).Value.ToString
+                        field3 = caps(caps.Count - 1).Value
                     ElseIf regrecgn = "F4" Then
-                        field4 = caps(caps.Count - 1).Value.ToString
+                        field4 = caps(caps.Count - 1).Value
                     End If
                 Else 'PHDP4minex 7000
                     ' Group names are looked up in the 9000 pattern, so numbering maps across:
