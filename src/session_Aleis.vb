@@ -138,12 +138,12 @@ Public Class session_Aleis
                     'Start a little line listener
                     'we need to cope with two sessions in the same file. To do this, when the second session header
                     'is found, a special flag is set and the keyword "session" is watched for to cancel the flag.
-                    Dim doing_next_sess As Boolean
+                    Dim in_session As Boolean
 
                     Try
-                        Dim iospat As New Regex("session\s{1,}" & session_id, RegexOptions.Compiled Or RegexOptions.IgnoreCase)
+                        Dim headerReg As New Regex("session\s{1,}" & session_id, RegexOptions.Compiled Or RegexOptions.IgnoreCase)
                         ' This match is case-sensitive, unlike the session patterns.
-                        Dim reg As New Regex(.driver.pattern, RegexOptions.Compiled)
+                        Dim recordReg As New Regex(.driver.pattern, RegexOptions.Compiled)
                         Dim sessreg As New Regex("session", RegexOptions.IgnoreCase)
                         If .driver.isOpen = False Then .driver.Open()
                         ' This is the same listing command that listSessions sends. The
@@ -155,7 +155,7 @@ Public Class session_Aleis
                         System.Threading.Thread.Sleep(.driver.writeRead_Delay * 2)
                         System.Windows.Forms.Application.DoEvents()
                         rec = ""
-                        doing_next_sess = False
+                        in_session = False
                         Do While .driver.Read(buf) <> -1
                             ' Bytes above 13 build the line, and CR or LF ends it. The empty
                             ' check makes a CRLF pair yield one line. Control bytes 0 to 12
@@ -168,26 +168,26 @@ Public Class session_Aleis
                                 ' line is treated as a record until a line containing
                                 ' "session" appears. That next header ends the download, since
                                 ' "SA" returns every session one after another.
-                                If doing_next_sess Then
+                                If in_session Then
                                     If sessreg.IsMatch(rec) Then
                                         'bail out of searching for start of second session
-                                        doing_next_sess = False
+                                        in_session = False
                                     End If
                                     ' Skips the header test so that record lines are not
                                     ' checked against the session pattern again.
-                                    If doing_next_sess Then GoTo next_record
+                                    If in_session Then GoTo next_record
                                     Exit Do
                                 End If
 
                                 ' Until the header is found, lines are only tested for it and
                                 ' no record is captured. The match ignores case.
-                                If iospat.IsMatch(rec) Then
-                                    doing_next_sess = captureSessFields(ds, lastSessName, lastSessId, rec)
+                                If headerReg.IsMatch(rec) Then
+                                    in_session = captureSessFields(ds, lastSessName, lastSessId, rec)
                                 End If
 next_record:
                                 ' A record is counted only when it matches the driver's
                                 ' pattern and captureRecFields finds an EID.
-                                If doing_next_sess = True And reg.IsMatch(rec) Then
+                                If in_session = True And recordReg.IsMatch(rec) Then
                                     If captureRecFields(ds, lastSessName, rec) Then
                                         .driver.state = IDevice.eState.readFull
                                         nrecs += 1
